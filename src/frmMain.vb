@@ -98,7 +98,7 @@ Public Class frmMain
 
                         Dim xmlLangs As XmlNodeList = xmldoc.SelectNodes("/Zenvitor/Lang/item")
                         For Each xmlLangItem As XmlNode In xmlLangs
-                            Dim key As String = xmlLangItem.Attributes.Item("name").InnerText.Trim()
+                            Dim key As String = xmlLangItem.Attributes.ItemOf("name").InnerText.Trim()
                             Dim value As String = xmlLangItem.InnerText.Trim()
                             Lang.SetLang(key, value)
                         Next
@@ -281,7 +281,7 @@ Public Class frmMain
             Catch ex As Exception
                 DisplayErrorMessage(ex.Message)
             Finally
-                If Not m_fileStream Is Nothing AndAlso m_fileStream.CanRead Then
+                If Not m_fileStream Is Nothing AndAlso m_fileStream.CanWrite Then
                     m_fileStream.Close()
                 End If
             End Try
