@@ -21,7 +21,7 @@ Public Module MainProduct
                 Dim updater As Process = run.Start(run.CommandXml)
                 updater.WaitForExit()
                 Console.WriteLine("Zenvitor ended with {0}. Requests: {1}", updater.ExitCode, String.Join(", ", run.Requests))
-                If File.Exists(run.LogFile) Then Console.Write(File.ReadAllText(run.LogFile))
+                Console.WriteLine(String.Join(vbLf, run.Starts))
                 Return updater.ExitCode
             End Using
         End If
