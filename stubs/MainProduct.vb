@@ -21,6 +21,7 @@ Public Module MainProduct
                 Dim updater As Process = run.Start(run.CommandXml)
                 updater.WaitForExit()
                 Console.WriteLine("Zenvitor ended with {0}. Requests: {1}", updater.ExitCode, String.Join(", ", run.Requests))
+                Threading.Thread.Sleep(1000)   ' the product that Zenvitor starts as it ends may still be starting
                 Console.WriteLine(String.Join(vbLf, run.Starts))
                 Return updater.ExitCode
             End Using

@@ -12,13 +12,22 @@ Public Class UpdateTests
         End If
     End Sub
 
+    ' The product that Zenvitor starts as it ends may still be starting when Zenvitor has ended.
+    Private Shared Function WaitForStarts(ByVal run As UpdateRun, ByVal count As Integer) As String()
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While run.Starts.Length < count AndAlso watch.ElapsedMilliseconds < 10000
+            Threading.Thread.Sleep(100)
+        End While
+        Return run.Starts
+    End Function
+
     <Fact>
     Public Sub IncrementalUpdateUnpacksIntoProductFolderAndStartsProduct()
         Using run As New UpdateRun(full:=False)
             RunToEnd(run, run.CommandXml)
             Assert.True(File.Exists(Path.Combine(run.AppDir, "readme.txt")))
             Assert.True(File.Exists(Path.Combine(run.AppDir, "data", "new.dat")))
-            Assert.Equal({"Product.exe "}, run.Starts)
+            Assert.Equal({"Product.exe "}, WaitForStarts(run, 1))
             Assert.False(File.Exists(run.Zip7Path))
             Assert.Empty(Directory.GetFiles(run.TempDir))
         End Using
@@ -28,9 +37,10 @@ Public Class UpdateTests
     Public Sub FullUpdateRunsInstallerSilentlyThenStartsProduct()
         Using run As New UpdateRun(full:=True)
             RunToEnd(run, run.CommandXml)
-            Assert.Equal(2, run.Starts.Length)
-            Assert.EndsWith(".exe /SILENT", run.Starts(0))
-            Assert.Equal("Product.exe ", run.Starts(1))
+            Dim starts As String() = WaitForStarts(run, 2)
+            Assert.Equal(2, starts.Length)
+            Assert.EndsWith(".exe /SILENT", starts(0))
+            Assert.Equal("Product.exe ", starts(1))
         End Using
     End Sub
 
@@ -40,7 +50,7 @@ Public Class UpdateTests
             run.DroppedRequests = 1
             RunToEnd(run, run.CommandXml)
             Assert.Equal(2, run.Requests.Count)
-            Assert.Equal({"Product.exe "}, run.Starts)
+            Assert.Equal({"Product.exe "}, WaitForStarts(run, 1))
         End Using
     End Sub
 
@@ -53,7 +63,7 @@ Public Class UpdateTests
             RunToEnd(run, run.CommandXml)
             Assert.Equal({"GET /update/package.zip bytes=" & part & "-"}, run.Requests)
             Assert.True(File.Exists(Path.Combine(run.AppDir, "data", "new.dat")))
-            Assert.Equal({"Product.exe "}, run.Starts)
+            Assert.Equal({"Product.exe "}, WaitForStarts(run, 1))
         End Using
     End Sub
 
