@@ -184,6 +184,11 @@ Public Class frmMain
 
                 Try
                     m_httpResponse = CType(m_httpRequest.GetResponse, HttpWebResponse)
+                    If m_startPos > 0 AndAlso m_httpResponse.StatusCode <> HttpStatusCode.PartialContent Then
+                        ' the server sent the whole package, not the rest: write it from the start
+                        m_fileStream.SetLength(0)
+                        m_startPos = 0
+                    End If
                     If m_httpResponse.ContentLength <> m_startPos Then
                         m_totalBytes = m_httpResponse.ContentLength + m_startPos
                         m_stopWatch = New Stopwatch
@@ -198,7 +203,7 @@ Public Class frmMain
                             Try
                                 m_fileStream.Write(buffer, 0, iResponseSize)
                                 iResponseSize = s.Read(buffer, 0, buffer.Length)
-                                If m_stopWatch.ElapsedMilliseconds >= 1000 Then
+                                If m_stopWatch.ElapsedMilliseconds >= 1000 AndAlso m_httpResponse.ContentLength >= 0 Then
                                     Invoke(Sub()
                                                If progressbarChecking.Style = ProgressBarStyle.Marquee Then
                                                    progressbarChecking.Style = ProgressBarStyle.Blocks
@@ -215,6 +220,8 @@ Public Class frmMain
                                 Exit While
                             End Try
                         End While
+                        ' without a length, the package is whole when the body has ended
+                        If m_httpResponse.ContentLength < 0 AndAlso iResponseSize = 0 Then m_totalBytes = m_downloadedBytes
                         If Not s Is Nothing Then s.Close()
                         If Not m_fileStream Is Nothing Then m_fileStream.Close()
                     End If
@@ -243,6 +250,9 @@ Public Class frmMain
                                 execUpdate()
                                 Exit For
                             Catch ex As Exception
+                                If i >= MAX_RETRY_COUNT Then
+                                    DisplayErrorMessage(ex.Message)
+                                End If
                             End Try
                         Else
                             If i >= MAX_RETRY_COUNT Then
@@ -308,6 +318,7 @@ Public Class frmMain
                        Dim ps As Process() = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(m_UpdateInfo.ExecutablePath))
                        If ps.Length > 0 Then
                            Dim msg As String = String.Format(Lang.GetLang("confirm_close_to_update", ""), m_UpdateInfo.ProductName)
+                           If MsgBox(msg, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkCancel, Lang.GetLang("software_update", "")) = MsgBoxResult.Cancel Then End
                            For Each pro As Process In ps
                                If pro.MainModule.FileName = m_UpdateInfo.ExecutablePath Then
                                    pro.Kill()
@@ -396,8 +407,11 @@ Public Class frmMain
                 Else
                     DeleteFile(m_UpdateInfo.Zip7Path)
                 End If
+            Else
+                Throw New FileNotFoundException("7-Zip not found: " + m_UpdateInfo.Zip7Path)
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Class

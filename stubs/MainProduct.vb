@@ -49,6 +49,8 @@ Public Class UpdateRun
     Public ReadOnly DownloadURL As String
     Public ReadOnly Requests As New List(Of String)   ' "GET <path> <Range header>" of each request
     Public DroppedRequests As Integer = 0              ' how many first requests lose their connection unanswered
+    Public IgnoreRange As Boolean = False              ' answers a Range request with the whole package (200)
+    Public NoLength As Boolean = False                 ' sends the body chunked, without Content-Length
     Private ReadOnly m_Listener As New HttpListener()
     Private ReadOnly m_Keep As Boolean
 
@@ -130,7 +132,7 @@ Public Class UpdateRun
             End If
         End SyncLock
         Dim start As Integer = 0
-        If Not String.IsNullOrEmpty(range) Then
+        If Not String.IsNullOrEmpty(range) AndAlso Not IgnoreRange Then
             start = CInt(range.Substring(range.IndexOf("="c) + 1).Split("-"c)(0))
             If start >= Package.Length Then
                 response.StatusCode = 416
@@ -140,7 +142,7 @@ Public Class UpdateRun
             response.StatusCode = 206
             response.Headers.Add("Content-Range", String.Format("bytes {0}-{1}/{2}", start, Package.Length - 1, Package.Length))
         End If
-        response.ContentLength64 = Package.Length - start
+        If NoLength Then response.SendChunked = True Else response.ContentLength64 = Package.Length - start
         Try
             For offset As Integer = start To Package.Length - 1 Step 65536
                 response.OutputStream.Write(Package, offset, Math.Min(65536, Package.Length - offset))

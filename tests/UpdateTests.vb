@@ -21,6 +21,24 @@ Public Class UpdateTests
         Return run.Starts
     End Function
 
+    ' As its user would, presses a key in each message box that Zenvitor shows, until Zenvitor ends.
+    ' Its window bears the boxes' title until it has read its texts; the key does nothing there.
+    Private Shared Sub AnswerToEnd(ByVal updater As Process, ByVal key As String)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not updater.WaitForExit(200)
+            If watch.ElapsedMilliseconds > 60000 Then
+                updater.Kill()
+                Assert.True(False, "Zenvitor did not end")
+            End If
+            Dim search As New ProcessStartInfo("xdotool", "search --name ""^Software Update$""")
+            search.UseShellExecute = False
+            search.RedirectStandardOutput = True
+            For Each box As String In Process.Start(search).StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Process.Start("xdotool", "key --window " & box & " " & key).WaitForExit()
+            Next
+        End While
+    End Sub
+
     <Fact>
     Public Sub IncrementalUpdateUnpacksIntoProductFolderAndStartsProduct()
         Using run As New UpdateRun(full:=False)
@@ -54,9 +72,15 @@ Public Class UpdateTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub InterruptedDownloadAsksForTheRestAndCompletes()
+    ' from a server that honours the range, one that sends the whole package instead, and one that sends no length
+    <Theory>
+    <InlineData(False, False)>
+    <InlineData(True, False)>
+    <InlineData(False, True)>
+    Public Sub InterruptedDownloadAsksForTheRestAndCompletes(ByVal ignoreRange As Boolean, ByVal noLength As Boolean)
         Using run As New UpdateRun(full:=False)
+            run.IgnoreRange = ignoreRange
+            run.NoLength = noLength
             Dim part As Integer = run.Package.Length \ 2
             Dim tempFile As String = Path.Combine(run.TempDir, Utils.Utils.md5(run.DownloadURL + "2.0", 32) + ".zip.temp")
             File.WriteAllBytes(tempFile, run.Package.Take(part).ToArray())
@@ -64,6 +88,19 @@ Public Class UpdateTests
             Assert.Equal({"GET /update/package.zip bytes=" & part & "-"}, run.Requests)
             Assert.True(File.Exists(Path.Combine(run.AppDir, "data", "new.dat")))
             Assert.Equal({"Product.exe "}, WaitForStarts(run, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RunningProductIsNotClosedWhenTheUserCancels()
+        Using run As New UpdateRun(full:=False)
+            File.Copy("/bin/sleep", run.ExecutablePath, True)   ' an installed product that keeps running
+            Using product As Process = Process.Start(New ProcessStartInfo(run.ExecutablePath, "30") With {.UseShellExecute = False})
+                AnswerToEnd(run.Start(run.CommandXml), "Escape")
+                Assert.False(product.HasExited)
+                Assert.False(File.Exists(Path.Combine(run.AppDir, "readme.txt")))
+                product.Kill()
+            End Using
         End Using
     End Sub
 
