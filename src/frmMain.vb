@@ -270,8 +270,7 @@ Public Class frmMain
                     End If
 
                 Catch ex As Exception
-                    Dim t As String = ex.[GetType]().ToString()
-                    If t = "System.Net.WebException" Then
+                    If TypeOf ex Is WebException Then
                         If (CType(ex, WebException).Status = WebExceptionStatus.ProtocolError) Then
                             Try
                                 If Not m_fileStream Is Nothing Then
