@@ -110,9 +110,8 @@ Public Class frmMain
                         ' 重置控件大小和位置
                         lblChecking.Top = picImage.Top + ((picImage.Height - lblChecking.Height) / 2)
                         progressbarChecking.Top = picImage.Bottom + 10
-                        Dim mainFrmWidth As Integer = TextRenderer.MeasureText("11.11 MB / 24.31 MB (10.22%)", lblChecking.Font).Width
-                        Dim w As Integer = Math.Max(lblChecking.Right + 200, lblChecking.Left + mainFrmWidth + buttonCancel.Width + 200)
-                        Me.Width = w
+                        Dim statusTextWidth As Integer = TextRenderer.MeasureText("11.11 MB / 24.31 MB (10.22%)", lblChecking.Font).Width
+                        Me.Width = Math.Max(lblChecking.Right + 200, lblChecking.Left + statusTextWidth + buttonCancel.Width + 200)
 
                         If Not String.IsNullOrEmpty(m_UpdateInfo.Advertisement) Then
                             Me.Height = Me.Height + 300
