@@ -395,8 +395,7 @@ Public Class frmMain
                 p.BeginErrorReadLine()
                 p.WaitForExit()
 
-                Dim exitCode As Integer = p.ExitCode
-                If exitCode <> 0 Then
+                If p.ExitCode <> 0 Then
                     Dim msg As String = Lang.GetLang("update_failed", "")
                     Dim res As MsgBoxResult = MsgBox(msg, MsgBoxStyle.Critical + MsgBoxStyle.RetryCancel, Lang.GetLang("software_update", ""))
                     If res = MsgBoxResult.Retry Then
